@@ -629,9 +629,9 @@ Partial Public Class frmMain
                 ConvertString2ByteArray(outputDirectoryPath, outputDirectoryPath_bytes)
 
                 ' trim the located's ending point to the beginning of the 'Cycle' filename bit
-                Dim Index As Integer = strFileListFiles(fileCount).LastIndexOf("\")
-                ' Index points at the last backslash, and the +6 skips that backslash and the five
-                ' letters of "Cycle". For "...\Cycle00012_Filelist.txt" the five digits "00012"
+                Dim Index As Integer = strFileListFiles(fileCount).LastIndexOf(Path.DirectorySeparatorChar)
+                ' Index points at the last directory separator, and the +6 skips that separator and
+                ' the five letters of "Cycle". For "...\Cycle00012_Filelist.txt" the five digits "00012"
                 ' are taken. This relies on every file-list name starting with "Cycle" followed by
                 ' exactly five digits.
                 Dim cycleNumber As String = strFileListFiles(fileCount).Substring(Index + 6, 5)
@@ -759,6 +759,9 @@ Partial Public Class frmMain
                 boolSuccess = True
             End If
 
+        Catch ex As ThreadAbortException
+            ' Aborted by StopConversionThread, whose Join holds the form's thread: an Invoke here
+            ' would never return. The abort ends the thread at the end of this block.
         Catch ex As Exception
             boolSuccess = False
 
