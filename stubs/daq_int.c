@@ -21,6 +21,16 @@ static void trim_line_end(char *line)
         line[--length] = '\0';
 }
 
+static int can_read(const char *path)
+{
+    FILE *file = fopen(path, "rb");
+
+    if (file == NULL)
+        return 0;
+    fclose(file);
+    return 1;
+}
+
 static int copy_file(const char *sourcePath, const char *destinationPath)
 {
     FILE *source = fopen(sourcePath, "rb");
@@ -63,6 +73,14 @@ int RipRawImages(char *inputDir, char *outputDir, int cycleNumber, int saveRaw, 
         if (block[0] == '\0')
             continue;
         snprintf(blockPath, sizeof blockPath, "%s/%s", inputDir, block);
+        /* The first of the two deinterlacing passes only reads the blocks. */
+        if (collectDeinterlacingInfo) {
+            if (!can_read(blockPath)) {
+                fclose(list);
+                return 2;
+            }
+            continue;
+        }
         snprintf(outputPath, sizeof outputPath, "%s/%s.tif", outputDir, block);
         if (!copy_file(blockPath, outputPath)) {
             fclose(list);
