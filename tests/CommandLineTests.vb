@@ -49,10 +49,10 @@ Public Class CommandLineTests
 
     <Fact>
     Public Sub ValuesAndUnknownSwitchesAreSkippedAndTheRestStillRun()
-        Dim form As frmMain = RunSwitches("-25", "-coarse", "-Medium", "-fine", "-noSuchSwitch", "-isf", "-dr")
+        Dim form As frmMain = RunSwitches("-25", "-coarse", "-Medium", "-fine", "-noSuchSwitch", "-isf", "-kr")
 
         Assert.True(form.chkIncludeSubfolders.Checked)
-        Assert.True(form.chkDeleteImageBlocks.Checked)
+        Assert.False(form.chkDeleteImageBlocks.Checked)
         Assert.True(form.chkRipImagesToInputDirectory.Checked)
         form.Dispose()
     End Sub
