@@ -36,11 +36,12 @@ Public Class TCPIPClient
             ' can be raised without a subscriber.
             AddHandler LineReceived, eventhandler
 
+            ' This is the only place m_Connected can become True. It is set before the first read
+            ' is started, so data that arrives at once is read and not dropped.
+            m_Connected = m_oClient.Connected
+
             'Start the thread that waits for incoming data with an asynchronous callback to StreamReceiver()
             m_oClient.GetStream.BeginRead(m_bReadBuffer, 0, READ_BUFFERSIZE, AddressOf StreamReceiver, Nothing)
-
-            ' This is the only place m_Connected can become True.
-            m_Connected = m_oClient.Connected
         Catch ex As Exception
             MsgBox(ex.Message & vbNewLine & ex.StackTrace)
             frmMain.LogExceptionError(ex, Environment.StackTrace)
@@ -146,6 +147,10 @@ Public Class TCPIPClient
 
                 'Fire an event if there was ascii data to fire
                 RaiseEvent LineReceived(Me, sAsciiData)
+            Else
+                ' The remote side closed, so this end closes too and no further read is started.
+                m_Connected = False
+                m_oClient.Close()
             End If
 
             'Tell the stream to start asynchronously waiting for data
@@ -253,10 +258,8 @@ Public Class TCPIPListener
 
     Private Sub DoListen()
         Try
-            ' Listens only on the first address DNS returns for this host, not on every
-            ' interface.
-            Dim sIPAddress As String = System.Net.Dns.GetHostEntry(System.Net.Dns.GetHostName).AddressList(0).ToString()
-            m_oListener = New System.Net.Sockets.TcpListener(IPAddress.Parse(sIPAddress), m_iPortNumber)
+            ' Listens on every IPv4 interface, loopback included, so local applications can connect.
+            m_oListener = New System.Net.Sockets.TcpListener(IPAddress.Any, m_iPortNumber)
             m_oListener.Start()
 
             ' Polling Pending instead of blocking on Accept lets m_stopping be checked on
@@ -278,7 +281,9 @@ Public Class TCPIPListener
                 ' ms.
                 System.Threading.Thread.Sleep(200)
             Loop
-        Catch
+        Catch ex As Exception
+            ' A port that can't be bound is logged; this only logs because it runs off the UI thread.
+            frmMain.LogExceptionError(ex, Environment.StackTrace)
         End Try
     End Sub
 

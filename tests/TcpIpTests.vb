@@ -24,7 +24,7 @@ Public Class TcpIpTests
             Dim deadline As Date = Date.Now.AddSeconds(10)
             Do Until connection.Connected
                 Try
-                    connection.Connect(Dns.GetHostName(), port)
+                    connection.Connect(IPAddress.Loopback, port)
                 Catch ex As SocketException When Date.Now < deadline
                     Thread.Sleep(100)
                 End Try
@@ -45,7 +45,26 @@ Public Class TcpIpTests
                 count += stream.Read(answer, count, answer.Length - count)
             Loop
             Assert.Equal(New Byte() {114, 101, 112, 108, 121, 7}, answer)
+
+            ' When this end closes, the client closes its end too.
+            connection.Client.Shutdown(SocketShutdown.Send)
+            Assert.Equal(0, stream.Read(answer, 0, 1))
         End Using
         listener.StopListening()
+    End Sub
+
+    <Fact>
+    Public Sub ListenerLogsAPortThatIsInUse()
+        Dim taken As New TcpListener(IPAddress.Any, 0)
+        taken.Start()
+        Dim logPath As String = Path.Combine(Application.StartupPath, "diag_rawImageConverterException.txt")
+        Dim before As Long = If(File.Exists(logPath), New FileInfo(logPath).Length, 0)
+        Dim listener As New TCPIPListener(CType(taken.LocalEndpoint, IPEndPoint).Port, TCPIPClient.ClientType.Unknown)
+
+        listener.StartListening()
+
+        Assert.True(listener.CurrentThread.Join(10000))
+        Assert.Contains("SocketException", File.ReadAllText(logPath).Substring(CInt(before)))
+        taken.Stop()
     End Sub
 End Class
