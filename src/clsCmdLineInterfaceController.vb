@@ -86,9 +86,8 @@ Public Class clsCmdLineInterfaceController
         Next
 
         If anyHelpCommands Then
-            ' The path is relative to the current working directory, not to the executable's
-            ' folder.
-            Process.Start(".\commandLineHelp.html")
+            ' The page sits beside the program, whatever the working directory.
+            Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "commandLineHelp.html"))
             QueueCommandLineArguments = False
         Else
             If args.Length > 0 Then
@@ -144,7 +143,7 @@ Public Class clsCmdLineInterfaceController
     Public Shared Sub ProcessCommandLineArguments(ByVal args() As String, ByVal script As String)
 
         Dim frmMain As frmMain = My.Forms.frmMain
-        Dim checkThreadBlock As Boolean = False
+        Dim checkThreadBlock As Boolean = True
 
         If args.Length = 0 Then Exit Sub
 

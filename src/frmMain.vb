@@ -61,7 +61,7 @@ Partial Public Class frmMain
     ''' Writes one byte per character after zeroing the whole array, so nothing from an earlier,
     ''' longer path is left behind. Every character must have a code of 255 or less, or
     ''' Convert.ToByte throws. An empty string is reported and logged, and the array is left
-    ''' unchanged.
+    ''' unchanged. A failure is thrown on to the caller, so no partly written path is used.
     ''' </summary>
     Public Sub ConvertString2ByteArray(ByVal strData As String, ByRef byteArray() As Byte)
         Dim i As Integer = 0
@@ -81,6 +81,7 @@ Partial Public Class frmMain
         Catch ex As Exception
             MsgBox(ex.Message & ControlChars.CrLf & ex.StackTrace)
             LogExceptionError(ex, System.Environment.StackTrace)
+            Throw
         End Try
     End Sub
 
@@ -487,20 +488,21 @@ Partial Public Class frmMain
             ' Serializes appends from the UI thread and the worker thread to the one log file.
             exceptionErrorMutex.WaitOne()
 
-            Dim objStreamWriter As StreamWriter
             ' The log sits next to the executable and is appended to, never truncated.
-            objStreamWriter = File.AppendText(System.Windows.Forms.Application.StartupPath & "\diag_rawImageConverterException.txt")
-            objStreamWriter.WriteLine("TimeStamp: " & Date.Now)
-            objStreamWriter.WriteLine("  Exception: " & exceptionMsg.Message)
-            objStreamWriter.WriteLine("  BaseException:  " & exceptionMsg.GetBaseException.ToString)
-            objStreamWriter.WriteLine("  StackTrace: " & ExtractStackTraceLine(3, strStackTrace))
-            objStreamWriter.WriteLine("  TargetSite: " & exceptionMsg.TargetSite.ToString)
-            objStreamWriter.WriteLine("")
-            objStreamWriter.Flush()
-            objStreamWriter.Close()
-
-            exceptionErrorMutex.ReleaseMutex()
+            Using objStreamWriter As StreamWriter = File.AppendText(System.Windows.Forms.Application.StartupPath & "\diag_rawImageConverterException.txt")
+                objStreamWriter.WriteLine("TimeStamp: " & Date.Now)
+                objStreamWriter.WriteLine("  Exception: " & exceptionMsg.Message)
+                objStreamWriter.WriteLine("  BaseException:  " & exceptionMsg.GetBaseException.ToString)
+                objStreamWriter.WriteLine("  StackTrace: " & ExtractStackTraceLine(3, strStackTrace))
+                objStreamWriter.WriteLine("  TargetSite: " & exceptionMsg.TargetSite.ToString)
+                objStreamWriter.WriteLine("")
+                objStreamWriter.Flush()
+                objStreamWriter.Close()
+            End Using
         Catch ex As Exception
+        Finally
+            ' Released even when the log can't be written, so the other thread's entry is not blocked.
+            exceptionErrorMutex.ReleaseMutex()
         End Try
     End Sub
 
@@ -604,7 +606,7 @@ Partial Public Class frmMain
                 Dim strDirectoryPath As String = Path.GetDirectoryName(strFileListFiles(fileCount))
                 ' A bound of 256 gives 257 bytes. A path of up to 256 characters keeps at least
                 ' one trailing zero from the clear, which terminates the string for the native
-                ' side. A longer path fails inside ConvertString2ByteArray.
+                ' side. A longer path fails inside ConvertString2ByteArray, which stops the run.
                 Dim inputDirectoryPath_bytes(256) As Byte
 
                 ConvertString2ByteArray(strDirectoryPath, inputDirectoryPath_bytes)
@@ -671,6 +673,10 @@ Partial Public Class frmMain
                     ' becomes True. That is marshalled as a 4-byte Win32 BOOL.
                     result = PerformCSVConversion(strFileListFiles.Item(fileCount), strDirectoryPath, outputDirectoryPath, intDeleteImageBlocks)
                 End If
+
+                ' Frees the pins for this file list as soon as the library has returned.
+                inputDirHandle.Free()
+                outputDirHandle.Free()
 
                 ' This is reset for every file list, so the final status reflects only the last
                 ' list processed.
@@ -746,10 +752,6 @@ Partial Public Class frmMain
                     Case Else
                         MsgBox("An unknown error occurred!", MsgBoxStyle.OkOnly)
                 End Select
-
-                ' Frees the pins for this file list before the next pair is allocated.
-                inputDirHandle.Free()
-                outputDirHandle.Free()
             Next
 
             If boolSuccess = False Then

@@ -20,9 +20,10 @@ Module modMain
     Sub Main(ByVal args() As String)
         Try
             Try
-                ' Queueing failures are swallowed so the main window still opens.
+                ' A queueing failure is reported, and the main window still opens.
                 If args.Length > 0 Then clsCmdLineInterfaceController.QueueCommandLineArguments(args)
-            Catch
+            Catch ex As Exception
+                MsgBox(ex.Message & vbNewLine & ex.StackTrace)
 
             End Try
             Application.EnableVisualStyles()

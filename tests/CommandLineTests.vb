@@ -49,7 +49,7 @@ Public Class CommandLineTests
 
     <Fact>
     Public Sub ValuesAndUnknownSwitchesAreSkippedAndTheRestStillRun()
-        Dim form As frmMain = RunSwitches("-25", "-coarse", "-Medium", "-fine", "-noSuchSwitch", "-isf", "-kr")
+        Dim form As frmMain = RunSwitches("-25", "-coarse", "-Medium", "-fine", "-noSuchSwitch", "-isf", "-kr", "-s")
 
         Assert.True(form.chkIncludeSubfolders.Checked)
         Assert.False(form.chkDeleteImageBlocks.Checked)
@@ -73,10 +73,14 @@ Public Class CommandLineTests
 
     <Fact>
     Public Sub HelpSwitchRunsNoOtherSwitch()
+        Dim workingFolder As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = NewFolder()
         Try
-            ' Main swallows a failure to open the help page the same way.
             clsCmdLineInterfaceController.QueueCommandLineArguments({"-isf", "-rtid", "-HELP"})
-        Catch
+        Catch ex As System.ComponentModel.Win32Exception When ex.NativeErrorCode <> 2
+            ' Mono finds the page beside the program but can't open a document; 2 is "file not found".
+        Finally
+            Environment.CurrentDirectory = workingFolder
         End Try
 
         Dim form As frmMain = ShowMainForm()

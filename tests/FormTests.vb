@@ -77,7 +77,14 @@ Public Class FormTests
         Try
             Throw New InvalidOperationException("probe for the exception log")
         Catch ex As InvalidOperationException
-            form.LogExceptionError(ex, Environment.StackTrace)
+            ' While the log is held open elsewhere the entry is lost, but the worker's next one is written.
+            Using held As New FileStream(logPath, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+                form.LogExceptionError(ex, Environment.StackTrace)
+            End Using
+            Dim worker As New System.Threading.Thread(Sub() form.LogExceptionError(ex, Environment.StackTrace))
+            worker.IsBackground = True
+            worker.Start()
+            Assert.True(worker.Join(10000))
         End Try
 
         Dim added As String = File.ReadAllText(logPath).Substring(CInt(before))
