@@ -142,7 +142,6 @@ Public Class clsCmdLineInterfaceController
 
     Public Shared Sub ProcessCommandLineArguments(ByVal args() As String, ByVal script As String)
 
-        Dim frmMain As frmMain = My.Forms.frmMain
         Dim checkThreadBlock As Boolean = True
 
         If args.Length = 0 Then Exit Sub

@@ -458,7 +458,6 @@ Partial Public Class frmMain
     Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             clsFrmComm.FrmMain = Me
-            Dim AssemblyInfo As New AssemblyInfo
 
             ' Set before queued command-line arguments run, so checkbox changes from
             ' SetRipImagesToInputDirectory reach the fields.
