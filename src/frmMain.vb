@@ -451,7 +451,7 @@ Partial Public Class frmMain
         e.Cancel = True
 
         Help.ShowHelp(Me, _
-             "C:\\Program Files\Northwind\Scope Suite\Documentation\ScopeSuite.chm", _
+             "C:\Program Files\Northwind\Scope Suite\Documentation\ScopeSuite.chm", _
             "image-block-ripping-utility.html")
     End Sub
 
