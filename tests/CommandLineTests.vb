@@ -64,7 +64,7 @@ Public Class CommandLineTests
         clsCmdLineInterfaceController.QueueCommandLineArguments({"-arfwsf", series, "-kr", "-cnv"})
 
         Dim form As frmMain = ShowMainForm()
-        PumpUntil(Function() StatusText(form) = "Status: Conversion complete")
+        PumpUntilConversionEnds(form)
 
         Assert.Equal("RAWDATA_000000", File.ReadAllText(Path.Combine(series, "RAWDATA_000000.tif")))
         Assert.True(File.Exists(Path.Combine(series, "RAWDATA_000000")))

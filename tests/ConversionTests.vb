@@ -7,8 +7,7 @@ Public Class ConversionTests
         form.SetInputDirectory(series)
 
         form.btnStartConversion.PerformClick()
-        PumpUntil(Function() StatusText(form) = "Status: Conversion complete")
-        PumpUntil(Function() form.lstBlockFileLists.Items.Count = 0)
+        PumpUntilConversionEnds(form)
 
         Assert.Equal("RAWDATA_000000", File.ReadAllText(Path.Combine(series, "RAWDATA_000000.tif")))
         Assert.Equal("RAWDATA_000001", File.ReadAllText(Path.Combine(series, "RAWDATA_000001.tif")))
@@ -33,7 +32,7 @@ Public Class ConversionTests
         form.SetOutputDirectory(output)
 
         form.btnStartConversion.PerformClick()
-        PumpUntil(Function() StatusText(form) = "Status: Conversion complete")
+        PumpUntilConversionEnds(form)
 
         Dim moved As String = Path.Combine(output, "TSeries-001")
         Assert.True(File.Exists(Path.Combine(moved, "RAWDATA_000000.tif")))
@@ -60,7 +59,7 @@ Public Class ConversionTests
         form.SetInputDirectory(series)
 
         form.btnStartConversion.PerformClick()
-        PumpUntil(Function() StatusText(form) = "Status: Conversion complete")
+        PumpUntilConversionEnds(form)
 
         Assert.Equal(New String() {"1", "-2", "300"}, File.ReadAllLines(Path.Combine(series, "VoltageRecording_001.csv")))
         Assert.False(File.Exists(Path.Combine(series, "VoltageRecording_001")))

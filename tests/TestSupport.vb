@@ -7,6 +7,11 @@ Imports System.Threading
 Friend Module TestSupport
     Function ShowMainForm() As frmMain
         Dim form As New frmMain()
+        ' Mono raises Load from inside the creation of a shown form's handle, before the form
+        ' knows its thread, so until Show returns InvokeRequired is False on every thread and the
+        ' queued switches could reach the form straight from their own. A handle made while the
+        ' form is hidden leaves Load to Show, with the thread known.
+        Dim handle As IntPtr = form.Handle
         form.Show()
         Application.DoEvents()
         Return form
@@ -19,6 +24,17 @@ Friend Module TestSupport
             Application.DoEvents()
             Thread.Sleep(10)
         Loop
+    End Sub
+
+    ''' <summary>
+    ''' Pumps until the worker has made its last call on the form: after the final status it
+    ''' re-enables the inputs and, when it deletes the blocks, then empties the list. Calls left
+    ''' over would reach the form after it is disposed, and restart its status timer there.
+    ''' </summary>
+    Sub PumpUntilConversionEnds(ByVal form As frmMain)
+        PumpUntil(Function() StatusText(form) = "Status: Conversion complete")
+        PumpUntil(Function() form.btnClearFileList.Enabled AndAlso
+                      Not (form.chkDeleteImageBlocks.Checked AndAlso form.lstBlockFileLists.Items.Count > 0))
     End Sub
 
     Function StatusText(ByVal form As frmMain) As String
