@@ -70,15 +70,14 @@ Public Class FormTests
 
     <Fact>
     Public Sub LogExceptionErrorAppendsAnEntryBesideTheProgram()
-        Dim logPath As String = Path.Combine(Application.StartupPath, "diag_rawImageConverterException.txt")
-        Dim before As Long = If(File.Exists(logPath), New FileInfo(logPath).Length, 0)
+        Dim before As Long = ExceptionLogLength()
         Dim form As frmMain = ShowMainForm()
 
         Try
             Throw New InvalidOperationException("probe for the exception log")
         Catch ex As InvalidOperationException
             ' While the log is held open elsewhere the entry is lost, but the worker's next one is written.
-            Using held As New FileStream(logPath, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+            Using held As New FileStream(ExceptionLogPath, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
                 form.LogExceptionError(ex, Environment.StackTrace)
             End Using
             Dim worker As New System.Threading.Thread(Sub() form.LogExceptionError(ex, Environment.StackTrace))
@@ -87,7 +86,7 @@ Public Class FormTests
             Assert.True(worker.Join(10000))
         End Try
 
-        Dim added As String = File.ReadAllText(logPath).Substring(CInt(before))
+        Dim added As String = ExceptionLogAddedSince(before)
         Assert.StartsWith("TimeStamp: ", added)
         Assert.Contains("  Exception: probe for the exception log", added)
         Assert.Contains("InvalidOperationException", added)

@@ -57,14 +57,13 @@ Public Class TcpIpTests
     Public Sub ListenerLogsAPortThatIsInUse()
         Dim taken As New TcpListener(IPAddress.Any, 0)
         taken.Start()
-        Dim logPath As String = Path.Combine(Application.StartupPath, "diag_rawImageConverterException.txt")
-        Dim before As Long = If(File.Exists(logPath), New FileInfo(logPath).Length, 0)
+        Dim before As Long = ExceptionLogLength()
         Dim listener As New TCPIPListener(CType(taken.LocalEndpoint, IPEndPoint).Port, TCPIPClient.ClientType.Unknown)
 
         listener.StartListening()
 
         Assert.True(listener.CurrentThread.Join(10000))
-        Assert.Contains("SocketException", File.ReadAllText(logPath).Substring(CInt(before)))
+        Assert.Contains("SocketException", ExceptionLogAddedSince(before))
         taken.Stop()
     End Sub
 End Class

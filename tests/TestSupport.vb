@@ -41,6 +41,19 @@ Friend Module TestSupport
         Return form.sbrStatus.Panels(0).Text
     End Function
 
+    ''' <summary>
+    ''' The log that LogExceptionError appends to, beside the program that runs.
+    ''' </summary>
+    Public ReadOnly ExceptionLogPath As String = Path.Combine(Application.StartupPath, "diag_rawImageConverterException.txt")
+
+    Function ExceptionLogLength() As Long
+        Return If(File.Exists(ExceptionLogPath), New FileInfo(ExceptionLogPath).Length, 0)
+    End Function
+
+    Function ExceptionLogAddedSince(ByVal length As Long) As String
+        Return File.ReadAllText(ExceptionLogPath).Substring(CInt(length))
+    End Function
+
     Function NewFolder(ByVal ParamArray parts() As String) As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         For Each part As String In parts
